@@ -821,7 +821,8 @@ Public Class passwords_discovery_editaccountjob
     ''' </summary>
     Function GetNextAgentSchedule() As DateTime
 
-        Dim nextAgentDate As DateTime = Passwordstate.Common.GetCurrentDateTime()
+        ' The schedule is laid on today's date at midnight; the comparisons below use the current time.
+        Dim nextAgentDate As DateTime = Passwordstate.Common.GetCurrentDateTime().Date
 
         Dim nextDateTime As New DateTime()
 
@@ -858,7 +859,7 @@ Public Class passwords_discovery_editaccountjob
                 nextAgentDate = GetLastDayOfMonth(month, year)
                 nextDateTime = nextAgentDate.AddHours(DiscoveryHour.SelectedValue).AddMinutes(DiscoveryMinute.SelectedValue)
                 If nextDateTime < Passwordstate.Common.GetCurrentDateTime() Then
-                    nextDateTime = nextDateTime.AddMonths(1)
+                    nextDateTime = GetLastDayOfMonth(month + 1, year).AddHours(DiscoveryHour.SelectedValue).AddMinutes(DiscoveryMinute.SelectedValue)
                 End If
             Else
 
