@@ -1,0 +1,70 @@
+' Starts the program as the README does, on spare ports, with a database of its own made from the
+' schema. The web server's clock is set to Monday 30 November 2026, 12:00, with libfaketime.
+Public Class Server
+    Implements IDisposable
+
+    Public ReadOnly Address As String
+    Private ReadOnly data As String = Directory.CreateTempSubdirectory().FullName
+    Private ReadOnly root As String = AppContext.BaseDirectory
+    Private ReadOnly start As Process
+
+    Public Sub New()
+        While Not File.Exists(Path.Combine(root, "start"))
+            root = Path.GetDirectoryName(root)
+        End While
+        Dim port As Integer = SparePort()
+        Address = $"http://127.0.0.1:{port}/passwords/discovery/editaccountjob.aspx"
+        Dim info As New ProcessStartInfo("faketime", {"-f", "@2026-11-30 12:00:00", "bash", Path.Combine(root, "start")}) With {
+            .RedirectStandardOutput = True, .RedirectStandardError = True}
+        info.Environment("PORT") = port
+        info.Environment("FASTCGI_PORT") = SparePort()
+        info.Environment("DATA") = data
+        info.Environment("FAKETIME_ONLY_CMDS") = "mono"
+        info.Environment("FAKETIME_DONT_FAKE_MONOTONIC") = "1"
+        start = Process.Start(info)
+        ' The servers' output is read and dropped: a closed pipe would stop them.
+        start.BeginOutputReadLine()
+        start.BeginErrorReadLine()
+        Using client As New HttpClient()
+            For attempt As Integer = 1 To 180
+                Try
+                    If client.GetAsync(Address + "?DiscoveryJobID=1").Result.IsSuccessStatusCode Then Return
+                Catch ex As AggregateException
+                End Try
+                Threading.Thread.Sleep(1000)
+            Next
+        End Using
+        Throw New TimeoutException("The page did not answer.")
+    End Sub
+
+    Private Shared Function SparePort() As Integer
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        SparePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+    End Function
+
+    ' Makes the database anew from the schema, with its sample data.
+    Public Sub ResetDatabase()
+        File.Delete(Path.Combine(data, "discovery.db"))
+        Sql(File.ReadAllText(Path.Combine(root, "src", "App_Data", "schema.sql")))
+    End Sub
+
+    Public Function Sql(statements As String) As String
+        Dim info As New ProcessStartInfo("sqlite3", Path.Combine(data, "discovery.db")) With {.RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using sqlite As Process = Process.Start(info)
+            sqlite.StandardInput.Write(statements)
+            sqlite.StandardInput.Close()
+            Sql = sqlite.StandardOutput.ReadToEnd().Trim()
+            sqlite.WaitForExit()
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ' Stops ./start, a child of faketime, which stops both servers.
+        Process.Start("pkill", {"-TERM", "-P", start.Id.ToString()}).WaitForExit()
+        start.WaitForExit(20000)
+        Directory.Delete(data, True)
+    End Sub
+
+End Class
