@@ -12,21 +12,25 @@ Public Class Server
         While Not File.Exists(Path.Combine(root, "start"))
             root = Path.GetDirectoryName(root)
         End While
-        Dim port As Integer = SparePort()
-        Address = $"http://127.0.0.1:{port}/passwords/discovery/editaccountjob.aspx"
+        Dim ports As Integer() = SparePorts()
+        Address = $"http://127.0.0.1:{ports(0)}/passwords/discovery/editaccountjob.aspx"
         Dim info As New ProcessStartInfo("faketime", {"-f", "@2026-11-30 12:00:00", "bash", Path.Combine(root, "start")}) With {
             .RedirectStandardOutput = True, .RedirectStandardError = True}
-        info.Environment("PORT") = port
-        info.Environment("FASTCGI_PORT") = SparePort()
+        info.Environment("PORT") = ports(0)
+        info.Environment("FASTCGI_PORT") = ports(1)
         info.Environment("DATA") = data
         info.Environment("FAKETIME_ONLY_CMDS") = "mono"
         info.Environment("FAKETIME_DONT_FAKE_MONOTONIC") = "1"
         start = Process.Start(info)
-        ' The servers' output is read and dropped: a closed pipe would stop them.
+        ' The servers' output is read, as a closed pipe would stop them, and told if they fail to start.
+        Dim output As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler start.OutputDataReceived, Sub(sender, e) output.Enqueue(e.Data)
+        AddHandler start.ErrorDataReceived, Sub(sender, e) output.Enqueue(e.Data)
         start.BeginOutputReadLine()
         start.BeginErrorReadLine()
         Using client As New HttpClient()
             For attempt As Integer = 1 To 180
+                If start.HasExited Then Exit For
                 Try
                     If client.GetAsync(Address + "?DiscoveryJobID=1").Result.IsSuccessStatusCode Then Return
                 Catch ex As AggregateException
@@ -34,14 +38,14 @@ Public Class Server
                 Threading.Thread.Sleep(1000)
             Next
         End Using
-        Throw New TimeoutException("The page did not answer.")
+        Throw New TimeoutException("The page did not answer. ./start said:" + vbLf + String.Join(vbLf, output))
     End Sub
 
-    Private Shared Function SparePort() As Integer
-        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        SparePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+    Private Shared Function SparePorts() As Integer()
+        Dim listeners As Sockets.TcpListener() = {New Sockets.TcpListener(IPAddress.Loopback, 0), New Sockets.TcpListener(IPAddress.Loopback, 0)}
+        Array.ForEach(listeners, Sub(listener) listener.Start())
+        SparePorts = listeners.Select(Function(listener) CType(listener.LocalEndpoint, IPEndPoint).Port).ToArray()
+        Array.ForEach(listeners, Sub(listener) listener.Stop())
     End Function
 
     ' Makes the database anew from the schema, with its sample data.
