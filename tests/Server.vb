@@ -20,7 +20,6 @@ Public Class Server
         info.Environment("FASTCGI_PORT") = ports(1)
         info.Environment("DATA") = data
         info.Environment("FAKETIME_ONLY_CMDS") = "mono"
-        info.Environment("FAKETIME_DONT_FAKE_MONOTONIC") = "1"
         start = Process.Start(info)
         ' The servers' output is read, as a closed pipe would stop them, and told if they fail to start.
         Dim output As New Concurrent.ConcurrentQueue(Of String)
