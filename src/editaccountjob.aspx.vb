@@ -877,10 +877,10 @@ Public Class passwords_discovery_editaccountjob
 
                 nextDateTime = nextAgentDate.AddHours(DiscoveryHour.SelectedValue).AddMinutes(DiscoveryMinute.SelectedValue)
                 If nextDateTime < Passwordstate.Common.GetCurrentDateTime() Then
-                    ' AddMonths keeps the day number unless the next month is shorter, in which
-                    ' case it clamps to that month's last day. For example, the 31st moved on from
-                    ' month 1 lands on the last day of month 2.
-                    nextDateTime = nextDateTime.AddMonths(1)
+                    ' The chosen day of the next month, or its last day when that month is shorter.
+                    ' For example, the 31st moved on from month 4 lands on 31 May, and from month 1
+                    ' on the last day of month 2.
+                    nextDateTime = DateSerial(year, month + 1, Math.Min(CInt(DayOfMonth.SelectedValue), GetLastDayOfMonth(month + 1, year).Day)).AddHours(DiscoveryHour.SelectedValue).AddMinutes(DiscoveryMinute.SelectedValue)
                 End If
             End If
         End If
