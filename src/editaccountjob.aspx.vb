@@ -201,7 +201,7 @@ Public Class passwords_discovery_editaccountjob
         '' Refresh Maintenance Details
         If Sites.SelectedItem.Attributes("MaintenanceStart") <> "" Then
             MaintenanceWindowDiv.Visible = True
-            MaintenanceWindow.Text = "Starts at " + Sites.SelectedItem.Attributes("MaintenanceStart") + ":00, and finishes at " + Sites.SelectedItem.Attributes("MaintenanceFinish").ToString() + ":00."
+            MaintenanceWindow.Text = "Starts at " + Sites.SelectedItem.Attributes("MaintenanceStart") + ":00, and finishes at " + Sites.SelectedItem.Attributes("MaintenanceFinish") + ":00."
         Else
             MaintenanceWindowDiv.Visible = False
         End If
@@ -236,7 +236,7 @@ Public Class passwords_discovery_editaccountjob
         datatable = Passwordstate.HostType.QueryHostTypes("")
         If datatable.Rows.Count = 0 Then
             ' Records the page and method name in the session for the error page.
-            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " + Page.Request.Url.AbsolutePath + ", Method = " + System.Reflection.MethodBase.GetCurrentMethod.Name.ToString()
+            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " + Page.Request.Url.AbsolutePath + ", Method = " + System.Reflection.MethodBase.GetCurrentMethod.Name
             ' Passing False does not end the response, so the rest of the method and Page_Load
             ' keep running after this call.
             Response.Redirect("/error/recordnotfound.aspx", False)
@@ -381,11 +381,11 @@ Public Class passwords_discovery_editaccountjob
 
                 For Each checkedItem As Telerik.Web.UI.RadComboBoxItem In HostTypes.CheckedItems
 
-                    If checkedItem.Value.ToString() = "Windows" Then
+                    If checkedItem.Value = "Windows" Then
                         windowsHost = True
                     End If
 
-                    If checkedItem.Value.ToString() = "Linux" Then
+                    If checkedItem.Value = "Linux" Then
                         linuxHost = True
                     End If
 
@@ -421,7 +421,7 @@ Public Class passwords_discovery_editaccountjob
         End Select
 
         If datatable.Rows.Count = 0 Then
-            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " + Page.Request.Url.AbsolutePath + ", Method = " + System.Reflection.MethodBase.GetCurrentMethod.Name.ToString()
+            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " + Page.Request.Url.AbsolutePath + ", Method = " + System.Reflection.MethodBase.GetCurrentMethod.Name
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
 
@@ -528,7 +528,7 @@ Public Class passwords_discovery_editaccountjob
             Dim i As Integer
 
             For i = 0 To strArray.Count - 1
-                If OperatingSystems.FindItemByValue(strArray(i).ToString()) IsNot Nothing Then
+                If OperatingSystems.FindItemByValue(strArray(i)) IsNot Nothing Then
                     OperatingSystems.SelectedValue = strArray(i)
                     OperatingSystems.SelectedItem.Checked = True
                 End If
@@ -538,7 +538,7 @@ Public Class passwords_discovery_editaccountjob
             Dim j As Integer
 
             For j = 0 To strArray2.Count - 1
-                If HostTypes.FindItemByValue(strArray2(j).ToString()) IsNot Nothing Then
+                If HostTypes.FindItemByValue(strArray2(j)) IsNot Nothing Then
                     HostTypes.SelectedValue = strArray2(j)
                     HostTypes.SelectedItem.Checked = True
                 End If
@@ -609,7 +609,7 @@ Public Class passwords_discovery_editaccountjob
             ' Refresh Maintenance Details
             If Sites.SelectedItem.Attributes("MaintenanceStart") <> "" Then
                 MaintenanceWindowDiv.Visible = True
-                MaintenanceWindow.Text = "Starts at " + Sites.SelectedItem.Attributes("MaintenanceStart") + ":00, and finishes at " + Sites.SelectedItem.Attributes("MaintenanceFinish").ToString() + ":00."
+                MaintenanceWindow.Text = "Starts at " + Sites.SelectedItem.Attributes("MaintenanceStart") + ":00, and finishes at " + Sites.SelectedItem.Attributes("MaintenanceFinish") + ":00."
             Else
                 MaintenanceWindowDiv.Visible = False
             End If
@@ -713,9 +713,7 @@ Public Class passwords_discovery_editaccountjob
         ' This key "JavaScript" is also used by the privileged account and reset options warnings.
         ' With the same type and key, only the first registration in a request is kept.
         If x = 0 Then
-            Dim javascript As String
-            javascript = "OpenPasswordListWarningWindow();"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", javascript.ToString(), True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", "OpenPasswordListWarningWindow();", True)
         End If
 
     End Sub
@@ -755,9 +753,7 @@ Public Class passwords_discovery_editaccountjob
         PrivilegedAccountCredential.Items.Insert(0, defaultItem)
 
         If x = 0 Then
-            Dim javascript As String
-            javascript = "OpenPrivilegedAccountWarningWindow();"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", javascript.ToString(), True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", "OpenPrivilegedAccountWarningWindow();", True)
         End If
 
     End Sub
@@ -865,7 +861,7 @@ Public Class passwords_discovery_editaccountjob
 
                 ' Builds a year-month-day string to test whether the chosen day exists in this
                 ' month. For example, day 31 in month 4 fails IsDate and falls back to the 30th.
-                strDate = year.ToString() + "-" + month.ToString() + "-" + DayOfMonth.SelectedValue.ToString()
+                strDate = year.ToString() + "-" + month.ToString() + "-" + DayOfMonth.SelectedValue
                 yourDate = False
                 yourDate = IsDate(strDate)
 
@@ -903,9 +899,7 @@ Public Class passwords_discovery_editaccountjob
             ' A warning is shown when the chosen list has its reset schedule turned off. The
             ' choice is still accepted and kept in the session.
             If PasswordListComboBox.SelectedItem.Attributes("EnablePasswordResetSchedule") = "False" Then
-                Dim javascript As String
-                javascript = "ShowResetOptionsWarning();"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", javascript.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", "ShowResetOptionsWarning();", True)
             End If
 
             Session("JobPasswordListID") = PasswordListComboBox.SelectedValue
