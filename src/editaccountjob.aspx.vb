@@ -228,7 +228,6 @@ Public Class passwords_discovery_editaccountjob
 
     Sub QueryHostTypes()
 
-        Dim hostTypeID As String = ""
         Dim x As Integer = 0
         Dim datatable As New DataTable
         Dim jobType As String = ""
@@ -336,11 +335,9 @@ Public Class passwords_discovery_editaccountjob
 
     Sub QueryOperatingSystems()
 
-        Dim operatingSystemID As String = ""
         Dim x As Integer = 0
         Dim datatable As New DataTable
         Dim jobType As String
-        Dim opSystem As String = ""
 
         OperatingSystems.Items.Clear()
 
@@ -375,7 +372,6 @@ Public Class passwords_discovery_editaccountjob
 
             Case "MySQL Database Accounts"
 
-                Dim opSystems As String = ""
                 Dim windowsHost As Boolean = False
                 Dim linuxHost As Boolean = False
 
