@@ -763,10 +763,7 @@ Public Class passwords_discovery_editaccountjob
         End If
 
 
-        Dim countHostTypes As Integer = HostTypes.CheckedItems.Count ''' this line required to converege the results to a binding type
-        Dim countOperatingSystems As Integer = OperatingSystems.CheckedItems.Count ''' this line required to converege the results to a binding type
-
-        If countHostTypes = 0 Or countOperatingSystems = 0 Then
+        If HostTypes.CheckedItems.Count = 0 Or OperatingSystems.CheckedItems.Count = 0 Then
             RadAjaxManager1.Alert("You must select at least one Host Type and Operating System before saving.")
             Exit Sub
         End If
