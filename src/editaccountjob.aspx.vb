@@ -181,13 +181,13 @@ Public Class passwords_discovery_editaccountjob
 
         ' "Internal" has value "0" and is inserted at the top as the default selection. Its empty
         ' maintenance attributes hide the maintenance window.
-        Dim item2 As New RadComboBoxItem
-        item2.Text = "Internal"
-        item2.Value = "0"
-        item2.Selected = True
-        item2.Attributes.Add("MaintenanceStart", "")
-        item2.Attributes.Add("MaintenanceFinish", "")
-        Sites.Items.Insert(0, item2)
+        Dim defaultItem As New RadComboBoxItem
+        defaultItem.Text = "Internal"
+        defaultItem.Value = "0"
+        defaultItem.Selected = True
+        defaultItem.Attributes.Add("MaintenanceStart", "")
+        defaultItem.Attributes.Add("MaintenanceFinish", "")
+        Sites.Items.Insert(0, defaultItem)
 
         Sites.DataBind()
         dataTable.Dispose()
@@ -841,7 +841,7 @@ Public Class passwords_discovery_editaccountjob
             Dim month As Integer = nextAgentDate.Month
 
             Dim strDate As String
-            Dim yourDate As Boolean
+            Dim isValidDate As Boolean
 
             ' A DayOfMonth of "0" means the last day of the month, whatever its length.
             If DayOfMonth.SelectedValue = "0" Then
@@ -855,10 +855,9 @@ Public Class passwords_discovery_editaccountjob
                 ' Builds a year-month-day string to test whether the chosen day exists in this
                 ' month. For example, day 31 in month 4 fails IsDate and falls back to the 30th.
                 strDate = year.ToString() + "-" + month.ToString() + "-" + DayOfMonth.SelectedValue
-                yourDate = False
-                yourDate = IsDate(strDate)
+                isValidDate = IsDate(strDate)
 
-                If yourDate = True Then
+                If isValidDate = True Then
                     nextAgentDate = year & "-" & month & "-" & DayOfMonth.SelectedValue
                 Else
                     nextAgentDate = GetLastDayOfMonth(month, year)
